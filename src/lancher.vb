@@ -43,6 +43,7 @@ Public Class DbFileManager
         Else
             Me.version = version
         End If
+        key.Close()
 
         ' Each version gets its own folder, so an upgrade never reuses a copy from another
         ' version; e.g. version "2.1" gives LocalApplicationData\OpenTTM\2.1.
@@ -60,6 +61,7 @@ Public Class DbFileManager
     Public Function app_src_path(ByVal app As String) As String
         Dim key As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\OpenTTM\AppPath")
         Dim path As String = key.GetValue(app)
+        key.Close()
         app_src_path = path
     End Function
 
@@ -77,6 +79,7 @@ Public Class DbFileManager
         Dim key As RegistryKey
         key = Registry.LocalMachine.OpenSubKey("Software\OpenTTM\AppDataPath")
         Dim path As String = key.GetValue(app)
+        key.Close()
         Return path
     End Function
 
@@ -230,10 +233,6 @@ Module lancher
 
     Sub Main()
 
-        ' An exception here, such as the missing registry key, is raised before the Try below, so
-        ' neither dialog shows it.
-        Dim dbm As DbFileManager = New DbFileManager()
-
         Dim list As ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
         Dim app As String
         ' The first argument picks the trial kind; with no argument it is agility.
@@ -255,6 +254,7 @@ Module lancher
         ' Order matters: the program copy must exist before it is started, and the data and
         ' location files must exist before the program opens them.
         Try
+            Dim dbm As DbFileManager = New DbFileManager()
             dbm.ensure_application(app)
             dbm.ensure_data_file(app)
             dbm.start_application(app)

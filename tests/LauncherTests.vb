@@ -90,10 +90,12 @@ Public Class LauncherTests
     End Sub
 
     <Fact>
-    Sub LaunchEndsInTheConstructorWithNoInstallationKey()
+    Sub LaunchWithNoInstallationKeyShowsTheApplicationErrorDialog()
+        ' With no display the dialog fails as it opens, which shows its call; the other dialog,
+        ' with no why text, first prints "caught it".
         Dim output As String = Launch(NewHome(), Path.Combine(root, "no registry"), "agility")
-        Assert.Contains("System.ApplicationException", output)
-        Assert.Contains("DbFileManager..ctor", output)
+        Assert.Contains("Interaction.MsgBox", output)
+        Assert.DoesNotContain("caught it", output)
     End Sub
 
     <Fact>
