@@ -21,7 +21,7 @@ Public Class DbFileManager
                    Optional ByVal version As String = "")
         Dim key As RegistryKey
         ' With no installation key, nothing else can be located, so fail before reading any value.
-        key = Registry.LocalMachine.OpenSubKey("Software\\OpenTTM")
+        key = Registry.LocalMachine.OpenSubKey("Software\OpenTTM")
         If IsNothing(key) Then
             Dim e As ApplicationException = New ApplicationException()
             e.Data("why") = "There was a problem during the installation (no registry keys were found"
