@@ -208,7 +208,7 @@ Public Class DbFileManager
 
         Try
             ' Starts the local copy under user_data_dir, not the installed source.
-            Dim p As Process = Process.Start(dstPath)
+            Process.Start(dstPath)
         Catch ex As Exception
             ' Wrapped so Main shows the "why" text together with the original error.
             Dim e As ApplicationException = New ApplicationException()
@@ -239,9 +239,8 @@ Module lancher
         If list.Count > 0 Then
             app = list.Item(0)
         Else
-            Dim default_value As String = "agility"
-            app = default_value
-            Console.WriteLine("Defaulting to {0}", default_value)
+            app = "agility"
+            Console.WriteLine("Defaulting to {0}", app)
         End If
 
         ' depending on ths trial type we load the right program
