@@ -195,7 +195,7 @@ Public Class DbFileManager
 
         ' Written only once, so a user's own edit to the location file is kept.
         If Not My.Computer.FileSystem.FileExists(data_file_conf) Then
-            My.Computer.FileSystem.WriteAllText(data_file_conf, data_file & Chr(13) & Chr(10), False, System.Text.Encoding.ASCII)
+            My.Computer.FileSystem.WriteAllText(data_file_conf, data_file & vbCrLf, False, System.Text.Encoding.ASCII)
         End If
     End Sub
 
@@ -261,13 +261,13 @@ Module lancher
             MsgBox("The OpenTTM application could not start due to an error: " & vbCr & vbLf & _
                    ex.Data("why") & _
                    crash_msg, _
-                   0 + 0, _
+                   MsgBoxStyle.OkOnly, _
                    "Application error")
         Catch ex As Exception
             Console.WriteLine("caught it")
             MsgBox(ex.ToString() & _
                    crash_msg, _
-                   0 + 0, _
+                   MsgBoxStyle.OkOnly, _
                    "Error on startup")
         End Try
     End Sub
